@@ -5,10 +5,10 @@ Imports System.Text
 
 Public Class SecurityManager
 
-    Private Shared _invalidEntryException As System.Security.SecurityException
+    Private Shared _invalidEntryException As New System.Security.SecurityException("Invalid login or password.")
     Private Shared _accountInUseException As System.Security.SecurityException
-    Private Shared _userGuid As Guid
-    Private Shared _schedulerGuid As Guid
+    Private Shared _userGuid As New Guid("6f1c2a0e-3d4b-4e8a-9b1f-2c7d5e8a0b11")
+    Private Shared _schedulerGuid As New Guid("b2e4d6f8-1a3c-4e5b-8d7f-9a0c1e3b5d22")
     Public Shared Function SaltAndHashPassword(ByVal password As String, Optional ByVal salt() As Byte = Nothing) As String
 
         Dim rng As New RNGCryptoServiceProvider
@@ -246,7 +246,7 @@ Public Class SecurityManager
     Private Shared Sub SendEmail(ByRef email As System.Net.Mail.MailMessage)
         Try
 
-            Dim smtp As New Net.Mail.SmtpClient
+            Dim smtp As New Net.Mail.SmtpClient(If(Environment.GetEnvironmentVariable("SMTP_HOST"), "localhost"), CInt(If(Environment.GetEnvironmentVariable("SMTP_PORT"), "25")))
             smtp.Send(email)
         Catch
         End Try
