@@ -111,8 +111,9 @@ Public Class SecurityManagerTests
     <Fact>
     Public Sub UserLoginByUserNameStoresTheToken()
         Dim token = SecurityManager.UserLogin("user", "secret")
-        Assert.Equal(token, Account.LoginToken)
-        Assert.NotNull(Account.LastLogin)
+        Dim stored = Account()
+        Assert.Equal(token, stored.LoginToken)
+        Assert.NotNull(stored.LastLogin)
         Assert.Throws(Of SecurityException)(Function() SecurityManager.UserLogin("user", "wrong"))
     End Sub
 
