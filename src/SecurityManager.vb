@@ -11,9 +11,6 @@ Public Class SecurityManager
     Private Shared _schedulerGuid As New Guid("b2e4d6f8-1a3c-4e5b-8d7f-9a0c1e3b5d22")
     Public Shared Function SaltAndHashPassword(ByVal password As String, Optional ByVal salt() As Byte = Nothing) As String
 
-        Dim rng As New RNGCryptoServiceProvider
-        Dim hasher As HashAlgorithm = New MD5CryptoServiceProvider
-
         Dim randy As New Random
         Dim hashValue() As Byte
         Dim hashAndSaltConcatenated() As Byte
@@ -23,7 +20,9 @@ Public Class SecurityManager
         Dim saltBytes() As Byte = Nothing
         If salt Is Nothing Then
             saltBytes = New Byte(randy.Next(4, 8) - 1) {}
-            rng.GetNonZeroBytes(saltBytes)
+            Using rng As New RNGCryptoServiceProvider
+                rng.GetNonZeroBytes(saltBytes)
+            End Using
         Else
             saltBytes = salt
         End If
@@ -38,7 +37,9 @@ Public Class SecurityManager
         Next
 
         'Hash It
-        hashValue = hasher.ComputeHash(valueToHash)
+        Using hasher As HashAlgorithm = New MD5CryptoServiceProvider
+            hashValue = hasher.ComputeHash(valueToHash)
+        End Using
         hashAndSaltConcatenated = New Byte(hashValue.Length + saltBytes.Length - 1) {}
         For i As Integer = 0 To hashValue.Length - 1
             hashAndSaltConcatenated(i) = hashValue(i)
@@ -52,23 +53,24 @@ Public Class SecurityManager
 
     Public Shared Function ValidatePassword(ByRef password As String, ByRef hashedPassword As String) As Boolean
 
-        Dim hasher As HashAlgorithm = New MD5CryptoServiceProvider
-        Dim passCheck As String
-        Dim hashAndSaltConcatenated() As Byte = Convert.FromBase64String(hashedPassword)
-        Dim hashLength As Integer = (128 / 8)
-        Dim saltBytes() As Byte
-        If hashAndSaltConcatenated.Length < hashLength Then
-            Return False
-        End If
+        Using hasher As HashAlgorithm = New MD5CryptoServiceProvider
+            Dim passCheck As String
+            Dim hashAndSaltConcatenated() As Byte = Convert.FromBase64String(hashedPassword)
+            Dim hashLength As Integer = (128 / 8)
+            Dim saltBytes() As Byte
+            If hashAndSaltConcatenated.Length < hashLength Then
+                Return False
+            End If
 
-        'now snip off the hash
-        ReDim saltBytes(0 To hashAndSaltConcatenated.Length - hashLength - 1)
-        For i As Integer = 0 To saltBytes.Length - 1
-            saltBytes(i) = hashAndSaltConcatenated(hashLength + i)
-        Next
+            'now snip off the hash
+            ReDim saltBytes(0 To hashAndSaltConcatenated.Length - hashLength - 1)
+            For i As Integer = 0 To saltBytes.Length - 1
+                saltBytes(i) = hashAndSaltConcatenated(hashLength + i)
+            Next
 
-        passCheck = SaltAndHashPassword(password, saltBytes)
-        Return (hashedPassword = passCheck)
+            passCheck = SaltAndHashPassword(password, saltBytes)
+            Return (hashedPassword = passCheck)
+        End Using
     End Function
 
     Public Shared Sub SetIdentity(ByVal identity As Guid)
@@ -246,8 +248,9 @@ Public Class SecurityManager
     Private Shared Sub SendEmail(ByRef email As System.Net.Mail.MailMessage)
         Try
 
-            Dim smtp As New Net.Mail.SmtpClient(If(Environment.GetEnvironmentVariable("SMTP_HOST"), "localhost"), CInt(If(Environment.GetEnvironmentVariable("SMTP_PORT"), "25")))
-            smtp.Send(email)
+            Using smtp As New Net.Mail.SmtpClient(If(Environment.GetEnvironmentVariable("SMTP_HOST"), "localhost"), CInt(If(Environment.GetEnvironmentVariable("SMTP_PORT"), "25")))
+                smtp.Send(email)
+            End Using
         Catch
         End Try
     End Sub
