@@ -75,8 +75,8 @@ Public Class SecurityManager
 
     Public Shared Sub SetIdentity(ByVal identity As Guid)
 
-        Dim newPrinciple As New BeaconPrincipal(New BeaconIdentity(identity))
-        Threading.Thread.CurrentPrincipal = newPrinciple
+        Dim newPrincipal As New BeaconPrincipal(New BeaconIdentity(identity))
+        Threading.Thread.CurrentPrincipal = newPrincipal
 
     End Sub
 
@@ -92,8 +92,8 @@ Public Class SecurityManager
             Dim found = (From admins In db.AdminUsers
                        Where admins.Login = username)
             If Not found Is Nothing AndAlso found.Count > 0 Then
-                Dim adder = found.First
-                If ValidatePassword(password, adder.Password) Then
+                Dim foundAdmin = found.First
+                If ValidatePassword(password, foundAdmin.Password) Then
                     admin = found.First
                     results = Guid.NewGuid
                     admin.LoginToken = results
@@ -164,9 +164,9 @@ Public Class SecurityManager
             Else
                 Dim found = (From accounts In db.Accounts
                Where accounts.UserName = username)
-                Dim story = found.FirstOrDefault
-                If story IsNot Nothing Then
-                    looksGood = ValidatePassword(password, story.Password)
+                Dim foundAccount = found.FirstOrDefault
+                If foundAccount IsNot Nothing Then
+                    looksGood = ValidatePassword(password, foundAccount.Password)
                 End If
                 If found.Count = 1 AndAlso looksGood Then
                     account = found.First
@@ -217,14 +217,14 @@ Public Class SecurityManager
     End Function
 
     Private Shared Function GetAccountIdFromTowMagicService(ByVal userId As Integer) As Integer
-        Dim stuff As IQueryable(Of Accounts)
+        Dim linkedAccounts As IQueryable(Of Accounts)
         Using db As New AccountDBEntities
 
-            stuff = (From services In db.AccountServices
+            linkedAccounts = (From services In db.AccountServices
                 Where services.BSCId = userId
                 Select services.Accounts)
-            If stuff.Count = 1 Then
-                Return stuff.First.AccountId
+            If linkedAccounts.Count = 1 Then
+                Return linkedAccounts.First.AccountId
             End If
             Return -1
         End Using
