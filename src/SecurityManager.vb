@@ -53,24 +53,22 @@ Public Class SecurityManager
 
     Public Shared Function ValidatePassword(ByRef password As String, ByRef hashedPassword As String) As Boolean
 
-        Using hasher As HashAlgorithm = New MD5CryptoServiceProvider
-            Dim passCheck As String
-            Dim hashAndSaltConcatenated() As Byte = Convert.FromBase64String(hashedPassword)
-            Dim hashLength As Integer = (128 / 8)
-            Dim saltBytes() As Byte
-            If hashAndSaltConcatenated.Length < hashLength Then
-                Return False
-            End If
+        Dim passCheck As String
+        Dim hashAndSaltConcatenated() As Byte = Convert.FromBase64String(hashedPassword)
+        Dim hashLength As Integer = (128 / 8)
+        Dim saltBytes() As Byte
+        If hashAndSaltConcatenated.Length < hashLength Then
+            Return False
+        End If
 
-            'now snip off the hash
-            ReDim saltBytes(0 To hashAndSaltConcatenated.Length - hashLength - 1)
-            For i As Integer = 0 To saltBytes.Length - 1
-                saltBytes(i) = hashAndSaltConcatenated(hashLength + i)
-            Next
+        'now snip off the hash
+        ReDim saltBytes(0 To hashAndSaltConcatenated.Length - hashLength - 1)
+        For i As Integer = 0 To saltBytes.Length - 1
+            saltBytes(i) = hashAndSaltConcatenated(hashLength + i)
+        Next
 
-            passCheck = SaltAndHashPassword(password, saltBytes)
-            Return (hashedPassword = passCheck)
-        End Using
+        passCheck = SaltAndHashPassword(password, saltBytes)
+        Return (hashedPassword = passCheck)
     End Function
 
     Public Shared Sub SetIdentity(ByVal identity As Guid)
